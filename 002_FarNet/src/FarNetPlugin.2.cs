@@ -1,0 +1,269 @@
+namespace Far.Net
+{
+	using System;
+	using System.Text;
+	using Far = SHPCE.Net;
+	using System.IO;
+	using System.Runtime.InteropServices;
+	using System.Windows.Forms;
+	using System.Runtime.Remoting;
+	using System.Runtime.Remoting.Lifetime;
+
+	/// <summary>
+	/// Базовый плагин
+	/// </summary>
+	public abstract class FarNetPlugin : MarshalByRefObject
+	{
+		#region внутренний API
+
+		/// <summary>
+		/// GetLongPathName returns the length copied without the terminator, or the buffer size it
+		/// needs (terminator included) when the buffer is too small, or 0 on failure.
+		/// </summary>
+		[DllImport("Kernel32.dll", CharSet = CharSet.Auto)]
+		private static extern int GetLongPathName(string ShortPath, StringBuilder LongPathBuffer, int BufferLen);
+
+		public bool ForFar = true;
+		protected Far.IFar oFar = null;
+
+		//Идентификация префикса
+		protected string sPrefix = String.Empty;
+
+		//Общая информация о плагине
+		protected string sDescription = "Base-plugin";
+
+		//Для каких режимов (панели, редактор, строчка вызова, меню плагинов)
+		protected bool bForPanel = false;
+		protected bool bForEditor = false;
+
+		//Пункт в меню плагинов
+		protected Far.IPluginMenuItem Menu_Item = null;
+		protected bool bForPluginsMenu = false;
+
+		/// <summary>
+		/// Имя плагина
+		/// </summary>
+		protected string sName = "Empty .net-Plugin";
+
+		/// <summary>
+		/// Объектное имя
+		/// </summary>
+		protected string obj_Name = String.Empty;
+
+		/// <summary>
+		/// Каталог, из которого был загружен плагин
+		/// </summary>
+		protected string myDir = String.Empty;
+
+		/// <summary>
+		/// Конструктор
+		/// </summary>
+		public FarNetPlugin() { }
+		#endregion
+		#region внешний API
+
+		#region Идентификация плагина
+
+		/// <summary>
+		/// Включение в редакторе
+		/// </summary>
+		public bool ShowInEditor
+		{
+			get { return this.bForEditor; }
+		}
+
+		/// <summary>
+		/// Включение в панелях
+		/// </summary>
+		public bool ShowInPanels
+		{
+			get { return this.bForPanel; }
+		}
+
+		/// <summary>
+		/// Включение в меню плагинов
+		/// </summary>
+		public bool ShowInPlaginsMenu
+		{
+			get { return this.bForPluginsMenu; }
+		}
+
+		/// <summary>
+		/// Имя плагина
+		/// </summary>
+		public virtual string Name
+		{
+			get { return this.sName; }
+		}
+		/// <summary>
+		/// Объектное имя
+		/// </summary>
+		public virtual string ObjName
+		{
+			// Falls back from obj_Name to sPrefix to sName. With both empty, the base class yields
+			// "Empty .net-Plugin".
+			get { return this.obj_Name != "" ? this.obj_Name : this.sPrefix != "" ? this.sPrefix : this.sName; }
+		}
+
+		/// <summary>
+		/// Описание плагина
+		/// </summary>
+		public string Description { get { return this.sDescription; } }
+
+		/// <summary>
+		/// Префикс
+		/// </summary>
+		public virtual string Prefix { get { return this.sPrefix; } }
+
+		/// <summary>
+		/// Префиксы, занимаемые плагином.
+		/// </summary>
+		/// <returns>Список префиксов через ;</returns>
+		public virtual string UsedPrefixes { get { return this.sPrefix; } }
+		#endregion
+		#region Регистрация плагина
+		/// <summary>
+		/// Регистрация префиксов
+		/// </summary>
+		public virtual void RegisterPrefixes(){}
+
+		/// <summary>
+		/// Отмена регистрации префиксов
+		/// </summary>
+		public virtual void UnRegisterPrefixes(){}
+
+		/// <summary>
+		/// Востановление плагина
+		/// </summary>
+		public virtual void RestoreSetup() { }
+		#endregion
+
+		#region Поведение
+
+		/// <summary>
+		/// Деструктор
+		/// </summary>
+		~FarNetPlugin()
+		{
+		}
+
+		public override object InitializeLifetimeService()
+		{
+			ILease lease = (ILease)base.InitializeLifetimeService();
+			if (lease.CurrentState == LeaseState.Initial)
+			{
+				lease.InitialLeaseTime = TimeSpan.FromDays(186);
+				lease.SponsorshipTimeout = TimeSpan.FromMinutes(31);
+				lease.RenewOnCallTime = TimeSpan.FromDays(93);
+			}
+			// Returning null gives this object an unlimited remoting lifetime, so a proxy to a
+			// plugin does not expire.
+			return null;
+		}
+
+		/// <summary>
+		/// Выполняется при выборе пункта в меню плагинов
+		/// </summary>
+		public virtual void OnOpenItem(object anItem, int From)
+		{
+
+		}
+
+		/// <summary>
+		/// Возвращает длинное имя
+		/// </summary>
+		/// <param name="PanelItem"></param>
+		/// <returns></returns>
+		protected string GetLongName(Far.IFile PanelItem)
+		{
+			// Prefer the 8.3 alternate name and use Name only when there is none.
+			string ShortName = PanelItem.AlternateName;
+			if (ShortName == string.Empty) ShortName = PanelItem.Name;
+			// A relative name resolves against the process current directory. When neither a
+			// folder nor a file exists there, the result is an empty string and the API is not
+			// called.
+			if (!new DirectoryInfo(ShortName).Exists && !new FileInfo(ShortName).Exists) return string.Empty;
+			int BufferSize = 1024;
+			StringBuilder LongPathBuffer = new StringBuilder(BufferSize);
+			int x = GetLongPathName(ShortName, LongPathBuffer, BufferSize);
+			// A zero return means the API call failed, not that the name was empty.
+			if (x == 0) throw new Exception("Error while calling GetLongPathName for [" + ShortName + "]");
+			// Grow the buffer and retry. For example, a 1500-character path first returns 1501, so
+			// capacity becomes 1501 and the second call fills it.
+			if (x > BufferSize)
+			{
+				BufferSize = x;
+				LongPathBuffer.Capacity = BufferSize;
+				x = GetLongPathName(ShortName, LongPathBuffer, BufferSize);
+			}
+			return LongPathBuffer.ToString();
+		}
+
+		//Устанавливает соединение с FAR-ом
+		public object Far
+		{
+			get { return this.oFar.Far; }
+			set
+			{
+				// A null or DBNull value disconnects the plugin. The menu entry is unregistered
+				// and any error doing so is ignored.
+				if (value == null || value == System.DBNull.Value)
+				{
+					if (this.Menu_Item != null)
+					{
+						try { oFar.UnregisterPluginsMenuItem(this.Menu_Item); }
+						catch { }
+					}
+					this.Menu_Item = null;
+					this.oFar.Far = null;
+					return;
+				}
+				else
+				{
+					try
+					{
+						// Each connect builds a new wrapper. If that fails, oFar stays null and
+						// neither RestoreSetup nor any registration runs.
+						this.oFar = new Far.IFar();
+						this.oFar.Far = value;
+					}
+					catch (Exception e)
+					{
+						MessageBox.Show(e.Message, "Error in NET-Plug", MessageBoxButtons.OK, MessageBoxIcon.Error);
+						this.oFar = null;
+						return;
+					}
+					// RestoreSetup runs first, so it can set bForPluginsMenu and the name the menu
+					// entry takes.
+					this.RestoreSetup();
+					if (bForPluginsMenu)
+					{
+						try
+						{
+							Menu_Item = oFar.CreatePluginsMenuItem();
+							Menu_Item.Name = this.Name;
+							// The host's open event is routed to the overridable OnOpenItem.
+							Menu_Item.OnOpen = new Far.HandlerWithTwoArg(new Far.PluginsMenuItemOnOpenDelegate(OnOpenItem));
+							oFar.RegisterPluginsMenuItem(this.Menu_Item);
+						}
+						catch (Exception e) { MessageBox.Show(e.Message, "Init line in plugins menu", MessageBoxButtons.OK, MessageBoxIcon.Error); }
+					}
+					// This runs even when building the menu entry failed, because that failure is
+					// caught above.
+					RegisterPrefixes();
+				}
+			}
+		}
+
+		/// <summary>
+		/// Каталог, из которого был загружен плагин
+		/// </summary>
+		public string LoadedFromDirectory
+		{
+			get { return myDir; }
+			set { myDir = value; }
+		}
+		#endregion
+		#endregion
+	}
+}
