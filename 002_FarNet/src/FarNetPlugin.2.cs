@@ -12,7 +12,7 @@ namespace Far.Net
 	/// <summary>
 	/// Базовый плагин
 	/// </summary>
-	public abstract class FarNetPlugin : MarshalByRefObject
+	public abstract partial class FarNetPlugin : MarshalByRefObject
 	{
 		#region внутренний API
 
@@ -23,115 +23,15 @@ namespace Far.Net
 		[DllImport("Kernel32.dll", CharSet = CharSet.Auto)]
 		private static extern int GetLongPathName(string ShortPath, StringBuilder LongPathBuffer, int BufferLen);
 
-		public bool ForFar = true;
-		protected Far.IFar oFar = null;
-
-		//Идентификация префикса
-		protected string sPrefix = String.Empty;
-
-		//Общая информация о плагине
-		protected string sDescription = "Base-plugin";
-
-		//Для каких режимов (панели, редактор, строчка вызова, меню плагинов)
-		protected bool bForPanel = false;
-		protected bool bForEditor = false;
-
-		//Пункт в меню плагинов
-		protected Far.IPluginMenuItem Menu_Item = null;
-		protected bool bForPluginsMenu = false;
-
-		/// <summary>
-		/// Имя плагина
-		/// </summary>
-		protected string sName = "Empty .net-Plugin";
-
-		/// <summary>
-		/// Объектное имя
-		/// </summary>
-		protected string obj_Name = String.Empty;
-
 		/// <summary>
 		/// Каталог, из которого был загружен плагин
 		/// </summary>
 		protected string myDir = String.Empty;
 
-		/// <summary>
-		/// Конструктор
-		/// </summary>
-		public FarNetPlugin() { }
 		#endregion
 		#region внешний API
 
-		#region Идентификация плагина
-
-		/// <summary>
-		/// Включение в редакторе
-		/// </summary>
-		public bool ShowInEditor
-		{
-			get { return this.bForEditor; }
-		}
-
-		/// <summary>
-		/// Включение в панелях
-		/// </summary>
-		public bool ShowInPanels
-		{
-			get { return this.bForPanel; }
-		}
-
-		/// <summary>
-		/// Включение в меню плагинов
-		/// </summary>
-		public bool ShowInPlaginsMenu
-		{
-			get { return this.bForPluginsMenu; }
-		}
-
-		/// <summary>
-		/// Имя плагина
-		/// </summary>
-		public virtual string Name
-		{
-			get { return this.sName; }
-		}
-		/// <summary>
-		/// Объектное имя
-		/// </summary>
-		public virtual string ObjName
-		{
-			// Falls back from obj_Name to sPrefix to sName. With both empty, the base class yields
-			// "Empty .net-Plugin".
-			get { return this.obj_Name != "" ? this.obj_Name : this.sPrefix != "" ? this.sPrefix : this.sName; }
-		}
-
-		/// <summary>
-		/// Описание плагина
-		/// </summary>
-		public string Description { get { return this.sDescription; } }
-
-		/// <summary>
-		/// Префикс
-		/// </summary>
-		public virtual string Prefix { get { return this.sPrefix; } }
-
-		/// <summary>
-		/// Префиксы, занимаемые плагином.
-		/// </summary>
-		/// <returns>Список префиксов через ;</returns>
-		public virtual string UsedPrefixes { get { return this.sPrefix; } }
-		#endregion
 		#region Регистрация плагина
-		/// <summary>
-		/// Регистрация префиксов
-		/// </summary>
-		public virtual void RegisterPrefixes(){}
-
-		/// <summary>
-		/// Отмена регистрации префиксов
-		/// </summary>
-		public virtual void UnRegisterPrefixes(){}
-
 		/// <summary>
 		/// Востановление плагина
 		/// </summary>
@@ -139,35 +39,6 @@ namespace Far.Net
 		#endregion
 
 		#region Поведение
-
-		/// <summary>
-		/// Деструктор
-		/// </summary>
-		~FarNetPlugin()
-		{
-		}
-
-		public override object InitializeLifetimeService()
-		{
-			ILease lease = (ILease)base.InitializeLifetimeService();
-			if (lease.CurrentState == LeaseState.Initial)
-			{
-				lease.InitialLeaseTime = TimeSpan.FromDays(186);
-				lease.SponsorshipTimeout = TimeSpan.FromMinutes(31);
-				lease.RenewOnCallTime = TimeSpan.FromDays(93);
-			}
-			// Returning null gives this object an unlimited remoting lifetime, so a proxy to a
-			// plugin does not expire.
-			return null;
-		}
-
-		/// <summary>
-		/// Выполняется при выборе пункта в меню плагинов
-		/// </summary>
-		public virtual void OnOpenItem(object anItem, int From)
-		{
-
-		}
 
 		/// <summary>
 		/// Возвращает длинное имя

@@ -13,7 +13,7 @@ using SHPCE.Net;
 
 namespace Far.Net
 {
-	public abstract class FarNetPlugin : MarshalByRefObject
+	public abstract partial class FarNetPlugin : MarshalByRefObject
 	{
 		#region Fields
 
@@ -83,57 +83,6 @@ namespace Far.Net
 		#endregion
 		#region default event handlers
 		public virtual void OnOpenItem(Object anItem,int From){}
-		#endregion
-		#region FarNet-item
-		public Object Far
-		{
-			set
-			{
-				if (value==null || value==DBNull.Value)
-				{
-					if(Menu_Item!=null)
-					{
-						try {oFar.UnregisterPluginsMenuItem(Menu_Item);}
-						catch {}
-					}
-					Menu_Item=null;
-					oFar.Far=null;
-				}
-				else
-				{
-					try
-					{
-						oFar=new IFar();
-						oFar.Far=value;
-					}
-					catch(Exception E)
-					{
-						MessageBox.Show(E.Message,"Error in NET-Plug",MessageBoxButtons.OK,MessageBoxIcon.Error);
-						// A failed wrap leaves oFar null and returns before the menu entry and
-						// RegisterPrefixes.
-						oFar=null;
-						return;
-					}
-
-					if(this.bForPluginsMenu)
-					{
-						try
-						{
-							Menu_Item=oFar.CreatePluginsMenuItem();
-							Menu_Item.Name=Name;
-							Menu_Item.OnOpen=new HandlerWithTwoArg(new PluginsMenuItemOnOpenDelegate(this.OnOpenItem));
-							oFar.RegisterPluginsMenuItem(Menu_Item);
-						}
-						catch(Exception E)
-						{
-							MessageBox.Show(E.Message,"Init line in plugins menu",MessageBoxButtons.OK,MessageBoxIcon.Error);
-						}
-					}
-					RegisterPrefixes();
-				}
-			}
-			get {return oFar.Far;}
-		}
 		#endregion
 	}
 }

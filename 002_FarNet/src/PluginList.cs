@@ -10,7 +10,7 @@ using System.Windows.Forms;
 
 namespace Far.Net
 {
-    public class PluginList : MarshalByRefObject , IEnumerable
+    public partial class PluginList : MarshalByRefObject , IEnumerable
     {
     	public ArrayList _plugins=new ArrayList();
     	private string PluginClassName="Far.Net.FarNetPlugin";
@@ -35,37 +35,6 @@ namespace Far.Net
     	}
     	#endregion
     	
-    	#region Enumerator
-
-    	public class PluginListEnumerator : IEnumerator
-    	{
-    		private PluginList pluginList;
-    		private int currentItem = -1;
-
-    		public PluginListEnumerator(PluginList pluginList)
-    		{
-    			this.pluginList = pluginList;
-    		}
-
-    		public void Reset()
-    		{
-    			currentItem = -1;
-    		}
-    		
-    		public bool MoveNext()
-    		{
-    			currentItem++;
-    			if(currentItem == pluginList._plugins.Count)
-    				return false;
-    			return true;
-    		}
-    		
-    		public object Current
-    		{
-    			get{return pluginList._plugins[currentItem];}
-    		}
-    	}
-    	#endregion
     	
     	public void Add(Plugin plugin)
     	{

@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 ''' <summary>
 ''' Обертка для стандартных COM делегатов, получающих два параметра
 ''' </summary>
-Public Class HandlerWithTwoArg
+Partial Public Class HandlerWithTwoArg
     Inherits MarshalByRefObject
 
     Public Sub New(ByVal ref As PluginsMenuItemOnOpenDelegate)

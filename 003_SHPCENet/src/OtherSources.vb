@@ -38,21 +38,8 @@ End Class
 ''' <summary>
 ''' Same as HandlerWithOneArg, for two-argument callbacks.
 ''' </summary>
-Public Class HandlerWithTwoArg
+Partial Public Class HandlerWithTwoArg
     Inherits MarshalByRefObject
-    Private m_delegate
-    Public Sub New(ByVal ref As PluginsMenuItemOnOpenDelegate)
-        Me.m_delegate = ref
-    End Sub
-    Public Sub New(ByVal ref As EditorOnKeyDelegate)
-        Me.m_delegate = ref
-    End Sub
-
-    <System.Runtime.InteropServices.DispId(0)> _
-    Public Sub DefProc(ByVal arg1, ByVal arg2)
-        Me.m_delegate.Invoke(arg1, arg2)
-    End Sub
-
     Public Overrides Function InitializeLifetimeService() As Object
         Dim lease As System.Runtime.Remoting.Lifetime.ILease = CType(MyBase.InitializeLifetimeService(), System.Runtime.Remoting.Lifetime.ILease)
         If (lease.CurrentState = System.Runtime.Remoting.Lifetime.LeaseState.Initial) Then

@@ -20,8 +20,8 @@ Public Class Js7runner
     End Sub
 
     Protected Sub ProcessJsNet(ByVal Command As String)
-        ' A new JS7 is built for each typed command and released after Execute.
-        Dim js7 As New js4far.JS7(Me.Far, Command)
+        ' A new ScriptRunner is built for each typed command and released after Execute.
+        Dim js7 As New js4far.ScriptRunner(Me.Far, Command)
 
         Call js7.Execute()
         js7 = Nothing

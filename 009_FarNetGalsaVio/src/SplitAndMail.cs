@@ -8,7 +8,6 @@ using System.Xml;
 using System.Xml.Serialization;
 using SHPCE.Net;
 using Far.Net;
-using Far.Net.Plugin;
 
 namespace Far.Net.GalsaVio
 {
