@@ -181,9 +181,9 @@ public	class		SplitAndMail: FarNetPlugin
             try
              {
                 randomConfig = (SplitAndMailConfig)ser.Deserialize(reader);
-      		PlugName=randomConfig.NameInMenu;
+      		sName=PlugName=randomConfig.NameInMenu;
 		ShowInMenu = bForPluginsMenu = randomConfig.ShowInMenu;
-		sPrefix=randomConfig.Prefix;
+		smPrefix=sPrefix=randomConfig.Prefix;
   		SizeOfPiece=GetSize(randomConfig.DefaultSizeOfPiece);
 		CurrentFileSymbol=randomConfig.CurrentFileSymbol;
              }
