@@ -76,8 +76,8 @@ namespace Far.Net
 			get { return this.oFar.Far; }
 			set
 			{
-				// A null or DBNull value disconnects the plugin. The menu entry is unregistered
-				// and any error doing so is ignored.
+				// A null or DBNull value disconnects the plugin. The menu entry is unregistered,
+				// and any error doing so is ignored, and so are the prefixes.
 				if (value == null || value == System.DBNull.Value)
 				{
 					if (this.Menu_Item != null)
@@ -86,6 +86,7 @@ namespace Far.Net
 						catch { }
 					}
 					this.Menu_Item = null;
+					this.UnRegisterPrefixes();
 					this.oFar.Far = null;
 					return;
 				}
