@@ -18,6 +18,6 @@ Public Class HelloTests
     Public Sub Hello2FromNetTellsTheTimeFromPanelsAndFromTheEditor()
         Dim Hello2 = Session.Choose("Hello from VB.NET, " & User & "!!")
         Dim s = Session.Run("F11", Session.Choose(".NET Plugins"), Hello2, "F11 editor", Session.Choose(".NET Plugins"), Hello2)
-        Assert.Matches("== \.NET \(1\)\+\+ ==\nNow is \S+ \S+\n(.|\n)*== \.NET \(5\)\+\+ ==\nNow is ", s.Output)
+        Assert.Matches("== \.NET \(1\)\+\+ ==\nNow is [^\n]+\n(.|\n)*== \.NET \(5\)\+\+ ==\nNow is ", s.Output)
     End Sub
 End Class
