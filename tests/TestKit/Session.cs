@@ -46,6 +46,7 @@ namespace TestKit
 			foreach (string dll in Directory.GetFiles(Metadata("BuiltPlugins"), "*.dll"))
 				File.Copy(dll, Path.Combine(PluginsDir, Path.GetFileName(dll)));
 			File.Delete(Path.Combine(HostDir, "FarNet.config"));
+			if (Panel != null) Directory.Delete(Panel, true);
 			Panel = Path.Combine(Path.GetTempPath(), "panel-" + Guid.NewGuid());
 			Directory.CreateDirectory(Panel);
 			Environment.CurrentDirectory = Panel;
