@@ -76,8 +76,8 @@ namespace Far.Net
 			get { return this.oFar.Far; }
 			set
 			{
-				// A null or DBNull value disconnects the plugin. The menu entry is unregistered,
-				// and any error doing so is ignored, and so are the prefixes.
+				// A null or DBNull value disconnects the plugin. The menu entry is unregistered
+				// (any error doing so is ignored), and then the prefixes are.
 				if (value == null || value == System.DBNull.Value)
 				{
 					if (this.Menu_Item != null)
