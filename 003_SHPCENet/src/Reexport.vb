@@ -189,7 +189,7 @@ Public Class IFar
     ''' The ParamArray goes to oFar as one array argument, not as separate arguments.
     ''' </summary>
     Public Overridable Function CreateList(ByVal ParamArray any() As Object) As List
-        Return oFar.CreateList(any)
+        Return New List(oFar.CreateList(any))
     End Function
     Public Overridable Function PostKeySequence(ByVal Sequence As List, ByVal DisableOutput As Boolean) As Boolean
         ' Sequence must not be Nothing; its _genuine is read before the call.
@@ -223,7 +223,7 @@ Public Class IFar
         oFar.RestoreScreen(Scr)
     End Sub
     Public Overridable Function RegisterDiskMenuItem(ByVal Item As IDiskMenuItem) As IDiskMenuItem
-        Return New IDiskMenuItem(oFar.RegisterDiskMenuItem(Item))
+        Return New IDiskMenuItem(oFar.RegisterDiskMenuItem(Item._genuine))
     End Function
     Public Overridable Sub UnregisterDiskMenuItem()
         oFar.UnregisterDiskMenuItem()

@@ -383,12 +383,10 @@ Public Class IShape
 		Return genuine.Contains(point._genuine)
 	End Function
 	''' <summary>
-	''' The host result is returned as is, not wrapped. The late-bound conversion to ILineRegion
-	''' succeeds only if the host object already is an ILineRegion, otherwise an
-	''' InvalidCastException is raised here.
+	''' The host result is wrapped in a new ILineRegion on every call.
 	''' </summary>
 	Public Overridable Function RegionsOf(ByVal Line As Integer) As ILineRegion
-		Return genuine.RegionsOf(Line)
+		Return New ILineRegion(genuine.RegionsOf(Line))
 	End Function
 	Public Overridable Function IsA(ByVal [Class] As IClass) As Boolean
 		Return genuine.IsA([Class]._genuine)
