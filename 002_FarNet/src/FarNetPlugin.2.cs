@@ -80,6 +80,7 @@ namespace Far.Net
 				// (any error doing so is ignored), and then the prefixes are.
 				if (value == null || value == System.DBNull.Value)
 				{
+					if (this.oFar == null) return;
 					if (this.Menu_Item != null)
 					{
 						try { oFar.UnregisterPluginsMenuItem(this.Menu_Item); }

@@ -141,6 +141,8 @@ namespace Far.Net
                 }
                 catch (Exception)
                 {
+                    Unload(appDomain);
+                    loader = null;
                 }
             }
 
@@ -168,7 +170,7 @@ namespace Far.Net
                 }
                 catch
                 {
-                    return new DL(new PluginList(), null, null);
+                    return new DL(new PluginList(), null, thisDomain);
                 }
                 finally { }
             }
@@ -184,7 +186,7 @@ namespace Far.Net
                 catch
                 {
                     //silent error
-                    return new DL(new PluginList(), null, null);
+                    return new DL(new PluginList(), loader, appDomain);
                 }
                 finally { }
             }

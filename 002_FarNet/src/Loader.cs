@@ -186,15 +186,16 @@ namespace Far.Net
 			int comp_Types=0;
 			try{
 				comp_results = compiler.CompileAssemblyFromFile(compilerParams,filename );
-				// Errors.Count also counts warnings, so a warning alone already takes the failure
+				// Errors.Count also counts warnings, so only HasErrors decides the failure
 				// branch.
-				hasErrors=comp_results.Errors.Count != 0 || comp_results.Errors.HasErrors;
+				hasErrors=comp_results.Errors.HasErrors;
 				comp_Types=comp_results.CompiledAssembly.GetTypes().Length;
 			}
 			catch(Exception E)
 			{
 				hasErrors=true;
 				MessageBox.Show(E.Message,"JS compiling-"+E.GetType().Name);
+				if (comp_results==null) comp_results=new CompilerResults(compilerParams.TempFiles);
 			}
 			Assembly assem=null;
 			if (hasErrors)
@@ -257,11 +258,13 @@ namespace Far.Net
 			bool hasErrors;
 			try{
 				comp_results = compiler.CompileAssemblyFromFile(compilerParams,filename );
-				hasErrors=comp_results.Errors.Count != 0 || comp_results.Errors.HasErrors;
+				hasErrors=comp_results.Errors.HasErrors;
 			}
-			catch(Exception)
+			catch(Exception E)
 			{
 				hasErrors=true;
+				comp_results=new CompilerResults(compilerParams.TempFiles);
+				comp_results.Errors.Add(new CompilerError(filename,0,0,"",E.Message));
 			}
 			if (hasErrors)
 			{

@@ -283,11 +283,13 @@ namespace Far.Net{
 				assembly = AppDomain.CurrentDomain.Load(assemblyName);
 			}catch{}
 			if (  null != assembly){
+				try{
 				foreach (Type tipo in assembly.GetTypes())
 					if (tipo.Name == TypeName){
 						assembly = null;
 						return dll.FullName;
 					}
+				}catch{}
 			}
 		}
 		return res;
