@@ -63,6 +63,7 @@ Public Class Md5Checker
 					'Create file
 					md5digFileName = FileName & md5digExt
 					md5sum = md5File(FileName)
+					If md5sum = "" Then Exit Sub
 					' False means any existing digest file is overwritten.
 					Dim sw As StreamWriter = New StreamWriter(md5digFileName, False)
 					Try
