@@ -38,7 +38,8 @@ public	class		SplitAndMail: FarNetPlugin
        bForPanel=true;
     }
 
-    private bool splitted;
+    private volatile bool splitted;
+    private Exception splitError;
     private long sizeOfPiece;
     private void SandM(string cmd)
     {
@@ -94,8 +95,10 @@ public	class		SplitAndMail: FarNetPlugin
 
 	    splitted=false;
 	    flist=null;
+	    splitError=null;
 	    ThreadPool.QueueUserWorkItem(new WaitCallback(this.DoIt),null);
 	    while(! splitted )  Thread.Sleep(100);
+	    if (splitError!=null) oFar.Msg(splitError.Message, "Splitter.Net");
 	    if ((flist!=null))
 	     {
 		   SHPCE.Net.IMessage message = oFar.CreateMessage();
@@ -110,6 +113,8 @@ public	class		SplitAndMail: FarNetPlugin
     
     private void DoIt(object param)
     {
+      try
+      {
 	    long fSize = new FileInfo(filename).Length;
             // This repeats SandM's piece count, since DoIt gets no arguments and works from the
             // filename and sizeOfPiece fields set before it was queued.
@@ -127,6 +132,9 @@ public	class		SplitAndMail: FarNetPlugin
 	    else
  		flist=new String[]{filename};
 	    splitted=true;
+      }
+      catch (Exception e) { splitError=e; }
+      finally { splitted=true; }
     }
 
     private long GetSize(string strSize)
@@ -272,17 +280,25 @@ public class FSplitter
   public void Execute( )
     {
       BinaryReader br = new BinaryReader(new FileStream(filename,FileMode.Open,FileAccess.Read,FileShare.Read));
+      BinaryWriter bw = null;
+      try
+      {
       br.BaseStream.Seek(startByte,SeekOrigin.Begin);
       // CreateNew throws if the piece already exists. NameOfPiece picks a free name beforehand,
       // but only when the FPiece is built.
-      BinaryWriter bw = new BinaryWriter(new FileStream(pieceName,FileMode.CreateNew));
+      bw = new BinaryWriter(new FileStream(pieceName,FileMode.CreateNew));
       for (long i=bytesCount / PORTION; i>0; i--,bytesCount-=PORTION) { bw.Write(br.ReadBytes(PORTION)); bw.Flush(); }
       // This handles the remainder under PORTION. ReadBytes stops at end of file, so the last
       // piece may be shorter than bytesCount.
       for (; bytesCount>0; bytesCount=0) bw.Write(br.ReadBytes(System.Convert.ToInt32(bytesCount)));
       bw.Flush();
-      bw.Close();
+      }
+      catch (Exception e) { result=false; err=e; }
+      finally
+      {
+      if (bw!=null) bw.Close();
       br.Close();
+      }
     }
 
   protected string NameOfPiece(long  IdNum)
@@ -332,6 +348,7 @@ public class FSplitter
     // All pieces must be finished before the merge script lists their names.
     for (long i=0; i<piecesCount; i++)
        threadArray[i].Join();
+    foreach (FPiece piece in ArrayOfPieces) if (!piece.result) throw piece.err;
 //start batch procedure
 string mergeBat="_merge_.bat";
 string FileNameFix="_ren_.js";

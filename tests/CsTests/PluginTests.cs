@@ -63,6 +63,13 @@ namespace CsTests
 			Assert.Contains("== Splitter.Net ==\n\"none.bin\" isn't file or not found\n", s.Output);
 			Assert.Contains("== Nothing To Do ==\nFile size too small\n", s.Output);
 			Assert.Contains("== Nothing To Do ==\nSize of piece too small\n", s.Output);
+
+			Write("_part_.001", 0);
+			for (int i = 1; i < 100; i++) Write("_part_" + i.ToString("00") + ".001", 0);
+			s = Session.Run("sm:small.bin 600");
+			Assert.Contains("== Splitter.Net ==\n", s.Output);
+			Assert.Contains("_part_99.001", s.Output);
+			Assert.DoesNotContain("Your files:", s.Output);
 		}
 
 		[Fact]
