@@ -123,7 +123,6 @@ public	class		SplitAndMail: FarNetPlugin
 
             if ((piecesCount==1)||(piecesCount>999))
 	     {
-	      splitted=true;
 	      return ;
 	     }
 
@@ -131,7 +130,6 @@ public	class		SplitAndMail: FarNetPlugin
  		flist=(new FSplitter(filename, sizeOfPiece, piecesCount)).Execute();
 	    else
  		flist=new String[]{filename};
-	    splitted=true;
       }
       catch (Exception e) { splitError=e; }
       finally { splitted=true; }
