@@ -11,7 +11,7 @@ namespace CsTests
 	/// </summary>
 	public class LoaderTests
 	{
-		private static readonly string HelloVb = Path.Combine(Path.GetDirectoryName(typeof(LoaderTests).Assembly.Location), "../../../001_part/src/Hello.vb");
+		private static readonly string HelloVb = Path.Combine(Path.GetDirectoryName(typeof(LoaderTests).Assembly.Location), "../../../src/Hello/Hello.vb");
 
 		public LoaderTests()
 		{
