@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 ''' <summary>
 ''' Обертка для стандартных COM делегатов, получающих два параметра
 ''' </summary>
-Partial Public Class HandlerWithTwoArg
+Public Class HandlerWithTwoArg
     Inherits MarshalByRefObject
 
     Public Sub New(ByVal ref As PluginsMenuItemOnOpenDelegate)
@@ -34,5 +34,18 @@ Partial Public Class HandlerWithTwoArg
         m_delegate.Invoke(arg1, arg2)
 
     End Sub
+
+    ''' <summary>
+    ''' Same as HandlerWithOneArg, for two-argument callbacks.
+    ''' </summary>
+    Public Overrides Function InitializeLifetimeService() As Object
+        Dim lease As System.Runtime.Remoting.Lifetime.ILease = CType(MyBase.InitializeLifetimeService(), System.Runtime.Remoting.Lifetime.ILease)
+        If (lease.CurrentState = System.Runtime.Remoting.Lifetime.LeaseState.Initial) Then
+            lease.InitialLeaseTime = System.TimeSpan.FromMinutes(13)
+            lease.SponsorshipTimeout = System.TimeSpan.FromMinutes(3)
+            lease.RenewOnCallTime = System.TimeSpan.FromSeconds(25)
+        End If
+        Return lease
+    End Function
 
 End Class

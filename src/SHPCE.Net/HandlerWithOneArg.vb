@@ -35,18 +35,3 @@ Public Class HandlerWithOneArg
         Return lease
     End Function
 End Class
-''' <summary>
-''' Same as HandlerWithOneArg, for two-argument callbacks.
-''' </summary>
-Partial Public Class HandlerWithTwoArg
-    Inherits MarshalByRefObject
-    Public Overrides Function InitializeLifetimeService() As Object
-        Dim lease As System.Runtime.Remoting.Lifetime.ILease = CType(MyBase.InitializeLifetimeService(), System.Runtime.Remoting.Lifetime.ILease)
-        If (lease.CurrentState = System.Runtime.Remoting.Lifetime.LeaseState.Initial) Then
-            lease.InitialLeaseTime = System.TimeSpan.FromMinutes(13)
-            lease.SponsorshipTimeout = System.TimeSpan.FromMinutes(3)
-            lease.RenewOnCallTime = System.TimeSpan.FromSeconds(25)
-        End If
-        Return lease
-    End Function
-End Class
