@@ -11,7 +11,7 @@ using Convert = Microsoft.JScript.Convert;
 
 public class ImportScope : GlobalScope
 {
-	public ImportScope(GlobalScope parent) : base(parent, ((ScriptObject)parent).engine) {}
+	public ImportScope(GlobalScope parent) : base(parent, parent.engine) {}
 
 	public object Global_Code()
 	{
@@ -38,7 +38,7 @@ namespace js4far
 		: INeedEngine
 	{
 		public Object Far;
-		private String __src;
+		private String source;
 
 		[NonSerialized]
 		private VsaEngine m_Engine;
@@ -51,26 +51,26 @@ namespace js4far
 		{
 		}
 
-		public ScriptRunner(Object __far, String __args)
+		public ScriptRunner(Object far, String codeOrFile)
 		{
 			this.__Init();
-			bool __not_empty = false;
-			Far = __far;
-			__src = "";
+			bool fileRead = false;
+			Far = far;
+			source = "";
 			StreamReader readfile = null;
 			try
 			{
 				try
 				{
-					readfile = File.OpenText(__args);
-					__src = readfile.ReadToEnd();
-					__not_empty = true;
+					readfile = File.OpenText(codeOrFile);
+					source = readfile.ReadToEnd();
+					fileRead = true;
 				}
-				catch (Exception __e1)
+				catch (Exception e)
 				{
 					// Any open or read failure is swallowed here; the fallback below decides what
 					// runs.
-					Object __dummy__ = Try.JScriptExceptionValue(__e1, ((INeedEngine)this).GetEngine());
+					Try.JScriptExceptionValue(e, ((INeedEngine)this).GetEngine());
 				}
 			}
 			finally
@@ -82,11 +82,11 @@ namespace js4far
 						readfile.Close();
 				}
 			}
-			if (!__not_empty)
+			if (!fileRead)
 			{
 				// Falls back to treating the argument as script text when the file cannot be
-				// opened or read; a failed ReadToEnd leaves __src empty, so this also replaces it.
-				__src = __args;
+				// opened or read; a failed ReadToEnd leaves source empty, so this also replaces it.
+				source = codeOrFile;
 			}
 		}
 
@@ -103,7 +103,7 @@ namespace js4far
 				try
 				{
 					((StackFrame)((INeedEngine)this).GetEngine().ScriptObjectStackTop()).localVars[0] = e;
-					Eval.JScriptEvaluate(__src, ((INeedEngine)this).GetEngine());
+					Eval.JScriptEvaluate(source, ((INeedEngine)this).GetEngine());
 					e = (Exception)((StackFrame)((INeedEngine)this).GetEngine().ScriptObjectStackTop()).localVars[0];
 				}
 				catch (Exception err)
@@ -121,47 +121,43 @@ namespace js4far
 			}
 		}
 
-		private void ShowError(Exception __err)
+		private void ShowError(Exception error)
 		{
 			// Splits on CRLF only; a lone LF stays inside a line.
-			String[] St = new Regex("\r\n").Split(__err.ToString());
-			LateBinding mb = new LateBinding("CreateObject", null);
+			String[] errorLines = new Regex("\r\n").Split(error.ToString());
+			LateBinding createObject = new LateBinding("CreateObject", null);
 			LateBinding Header = new LateBinding("Header", null);
 			LateBinding LeftAligned = new LateBinding("LeftAligned", null);
 			LateBinding Body = new LateBinding("Body", null);
-			LateBinding add = new LateBinding("Add", null);
+			LateBinding addLine = new LateBinding("Add", null);
 			LateBinding Buttons = new LateBinding("Buttons", null);
-			LateBinding add0 = new LateBinding("Add", null);
+			LateBinding addButton = new LateBinding("Add", null);
 			LateBinding Show = new LateBinding("Show", null);
-			mb.obj = Convert.ToObject(Far, ((INeedEngine)this).GetEngine());
-			Object ms = mb.Call(new Object[] {
+			createObject.obj = Convert.ToObject(Far, ((INeedEngine)this).GetEngine());
+			Object message = createObject.Call(new Object[] {
 				"Message"}, false, false, ((INeedEngine)this).GetEngine());
-			Header.obj = Convert.ToObject(ms, ((INeedEngine)this).GetEngine());
+			Header.obj = Convert.ToObject(message, ((INeedEngine)this).GetEngine());
 			Header.SetValue("Error!");
-			LeftAligned.obj = Convert.ToObject(ms, ((INeedEngine)this).GetEngine());
+			LeftAligned.obj = Convert.ToObject(message, ((INeedEngine)this).GetEngine());
 			LeftAligned.SetValue(true);
-			// The for-in enumerator yields array indices, not elements, hence the St[i] lookup
+			// The for-in enumerator yields array indices, not elements, hence the errorLines[i] lookup
 			// below.
-			IEnumerator lines = ForIn.JScriptGetEnumerator(Convert.ToForInObject(St, ((INeedEngine)this).GetEngine()));
+			IEnumerator lines = ForIn.JScriptGetEnumerator(Convert.ToForInObject(errorLines, ((INeedEngine)this).GetEngine()));
 			while (lines.MoveNext())
 			{
 				Object i = lines.Current;
-				LateBinding tmp = add;
-				LateBinding tmp0 = add;
 				// Body is fetched again for every line before Add is bound to it.
-				Body.obj = Convert.ToObject(ms, ((INeedEngine)this).GetEngine());
-				tmp0.obj = Convert.ToObject(Body.GetNonMissingValue(), ((INeedEngine)this).GetEngine());
-				tmp.Call(new Object[] {
-					St[(int)Convert.Coerce2(i, TypeCode.Int32, false)]}, false, false, ((INeedEngine)this).GetEngine());
+				Body.obj = Convert.ToObject(message, ((INeedEngine)this).GetEngine());
+				addLine.obj = Convert.ToObject(Body.GetNonMissingValue(), ((INeedEngine)this).GetEngine());
+				addLine.Call(new Object[] {
+					errorLines[(int)Convert.Coerce2(i, TypeCode.Int32, false)]}, false, false, ((INeedEngine)this).GetEngine());
 			}
-			LateBinding tmp1 = add0;
-			LateBinding tmp2 = add0;
-			Buttons.obj = Convert.ToObject(ms, ((INeedEngine)this).GetEngine());
-			tmp2.obj = Convert.ToObject(Buttons.GetNonMissingValue(), ((INeedEngine)this).GetEngine());
-			tmp1.Call(new Object[] {
+			Buttons.obj = Convert.ToObject(message, ((INeedEngine)this).GetEngine());
+			addButton.obj = Convert.ToObject(Buttons.GetNonMissingValue(), ((INeedEngine)this).GetEngine());
+			addButton.Call(new Object[] {
 				"Ob"}, false, false, ((INeedEngine)this).GetEngine());
 			// Show comes last so the header, alignment, lines and button are all set first.
-			Show.obj = Convert.ToObject(ms, ((INeedEngine)this).GetEngine());
+			Show.obj = Convert.ToObject(message, ((INeedEngine)this).GetEngine());
 			Show.Call(new Object[0], false, false, ((INeedEngine)this).GetEngine());
 		}
 
