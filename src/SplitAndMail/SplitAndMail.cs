@@ -148,12 +148,12 @@ public	class		SplitAndMail: FarNetPlugin
               // Both the Cyrillic and the Latin letters are accepted. The input is upper-cased
               // first, so "k" works as well as "K".
               case "К": case "K":
-                           fSize*=(long)1024;
+                           fSize*=1024;
                            break;
               // Example: "2M" gives 2 * 1048576 = 2097152 bytes. Any other multiplier leaves the
               // value as plain bytes.
               case "М": case "M":
-                           fSize*=(long)(1024*1024);
+                           fSize*=1024*1024;
                            break;
              }
 	     return fSize;
@@ -180,18 +180,18 @@ public	class		SplitAndMail: FarNetPlugin
           SaveSetup();
        else
  	  {
-	    SplitAndMailConfig randomConfig = new SplitAndMailConfig();
-	    Type t=randomConfig.GetType();
+	    SplitAndMailConfig config = new SplitAndMailConfig();
+	    Type t=config.GetType();
 	    XmlSerializer ser = new XmlSerializer(t);
             XmlTextReader reader = new XmlTextReader(CfgFile);
             try
              {
-                randomConfig = (SplitAndMailConfig)ser.Deserialize(reader);
-      		sName=PlugName=randomConfig.NameInMenu;
-		ShowInMenu = bForPluginsMenu = randomConfig.ShowInMenu;
-		smPrefix=sPrefix=randomConfig.Prefix;
-  		SizeOfPiece=GetSize(randomConfig.DefaultSizeOfPiece);
-		CurrentFileSymbol=randomConfig.CurrentFileSymbol;
+                config = (SplitAndMailConfig)ser.Deserialize(reader);
+      		sName=PlugName=config.NameInMenu;
+		ShowInMenu = bForPluginsMenu = config.ShowInMenu;
+		smPrefix=sPrefix=config.Prefix;
+  		SizeOfPiece=GetSize(config.DefaultSizeOfPiece);
+		CurrentFileSymbol=config.CurrentFileSymbol;
              }
             catch{}
             reader.Close();
@@ -397,7 +397,7 @@ tw1.Close();
 arrOfParts.Add(mergeBat);
 arrOfParts.Add(FileNameFix);
 //end batch procedure
-    return (string []) arrOfParts.ToArray(typeof(string));;
+    return (string []) arrOfParts.ToArray(typeof(string));
   }
 
 }
