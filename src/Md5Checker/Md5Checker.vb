@@ -32,11 +32,11 @@ Public Class Md5Checker
 			If currentFile.Exists = True Then
 
 				If currentFile.Extension = md5digExt Then
-					Dim orginalFileName As String
-					orginalFileName = md5regex.Replace(FileName, "")
-					Dim orginalFile As FileInfo = New FileInfo(orginalFileName)
-					If orginalFile.Exists = True Then
-						Dim md5diginal As String
+					Dim originalFileName As String
+					originalFileName = md5regex.Replace(FileName, "")
+					Dim originalFile As FileInfo = New FileInfo(originalFileName)
+					If originalFile.Exists = True Then
+						Dim md5digest As String
 						Dim md5sumOriginal As String
 
 						'Get digest
@@ -44,18 +44,18 @@ Public Class Md5Checker
 						' Lowercasing matters because md5File writes lowercase hex. The match is
 						' exact, so a trailing newline or spaces in the digest file make the test
 						' fail.
-						md5diginal = sr.ReadToEnd.ToLower
+						md5digest = sr.ReadToEnd.ToLower
 						sr.Close()
 
 
-						If md5diginal <> "" Then
-							md5sumOriginal = md5File(orginalFile.FullName)
-							oFar.Msg("Test for file [" & orginalFileName & "] " & IIf(md5diginal = md5sumOriginal, "successful", "failed"), "md5.NET")
+						If md5digest <> "" Then
+							md5sumOriginal = md5File(originalFile.FullName)
+							oFar.Msg("Test for file [" & originalFileName & "] " & IIf(md5digest = md5sumOriginal, "successful", "failed"), "md5.NET")
 						Else
 							oFar.Msg("File [" + FileName & "] contains no digest", "md5.NET")
 						End If
 					Else
-						oFar.Msg("File [" & orginalFileName & "] not found", "md5.NET")
+						oFar.Msg("File [" & originalFileName & "] not found", "md5.NET")
 					End If
 
 				Else
