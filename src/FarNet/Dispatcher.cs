@@ -84,11 +84,11 @@ namespace Far.Net{
 		/// <summary>
 		/// Menu layout is plugin entries at 0..Count-1, a separator at Count, Reload at Count+1,
 		/// another separator at Count+2 and Save Setup at Count+3. With 2 listed plugins, Reload is
-		/// 3 and Save is 5. m_Enum keeps the plugins in the same order, so a selected index below
-		/// Count maps straight to m_Enum.
+		/// 3 and Save is 5. shownPlugins keeps the plugins in the same order, so a selected index
+		/// below Count maps straight to shownPlugins.
 		/// </summary>
 		protected void OnOpenItem(object anItem, int From){
-			ArrayList m_Enum = new ArrayList();
+			ArrayList shownPlugins = new ArrayList();
 			IMenu menu = miFAR.CreateMenu();
 			menu.Title = LocalMenuTitle;
 			for (IEnumerator myEnumerator = availablePlugins.GetEnumerator(); myEnumerator.MoveNext(); ){
@@ -113,7 +113,7 @@ namespace Far.Net{
 						);
 					if (Show) {
 						menu.Items.Add(DotNetHandler.Name);
-						m_Enum.Add(DotNetHandler);
+						shownPlugins.Add(DotNetHandler);
 					}
 				}catch (Exception) {
 				}
@@ -123,11 +123,11 @@ namespace Far.Net{
 			menu.Items.Add("== &Reload ==");
 			// These indices must follow the Add calls above. Adding or removing an item before
 			// them shifts both.
-			int ReloadX = m_Enum.Count + 1;
+			int ReloadX = shownPlugins.Count + 1;
 			separator = menu.Items.Add("");
 			separator.IsSeparator = true;
 			menu.Items.Add("== &Save Setup ==");
-			int SaveX = m_Enum.Count + 3;
+			int SaveX = shownPlugins.Count + 3;
 			menu.AutoAssignHotkeys = true;
 			menu.WrapCursor = true;
 			// Show Far's menu
@@ -138,7 +138,7 @@ namespace Far.Net{
 					SaveSetupFarNet();
 				}else {
 					try{
-						((FarNetPlugin) m_Enum[menu.Selected]).OnOpenItem(anItem, From);
+						((FarNetPlugin) shownPlugins[menu.Selected]).OnOpenItem(anItem, From);
 					}catch (Exception excp) {
 						MessageBox.Show(excp.Message, "Far.Net.Plugin executing", MessageBoxButtons.OK, MessageBoxIcon.Information);
 						// A plugin that throws is followed by a full reload, which replaces the
@@ -284,8 +284,8 @@ namespace Far.Net{
 			}catch{}
 			if (  null != assembly){
 				try{
-				foreach (Type tipo in assembly.GetTypes())
-					if (tipo.Name == TypeName){
+				foreach (Type type in assembly.GetTypes())
+					if (type.Name == TypeName){
 						assembly = null;
 						return dll.FullName;
 					}

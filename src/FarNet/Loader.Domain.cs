@@ -102,11 +102,6 @@ namespace Far.Net
                     appDomain.AppendPrivatePath(@"..\");
                     appDomain.AppendPrivatePath(pluginPath);
 
-                    string A = "BaseDir: " + appDomain.BaseDirectory;
-                    string B = "SearchPath: " + appDomain.RelativeSearchPath;
-                    string C = "ShadowedDir: " + appDomain.SetupInformation.ShadowCopyDirectories;
-                    string D = "CachePath: " + appDomain.SetupInformation.CachePath;
-
                     //Загружаем в домен сборки
                     appDomain.Load(LoaderAssemblyName);
 
@@ -207,9 +202,8 @@ namespace Far.Net
                 lease.Register(listSponsor);
                 listSponsor.Register(pluginList);
             }
-            catch (Exception e) 
+            catch (Exception)
             {
-                string s = e.Message + "\n" + e.StackTrace;
             }
 
             string[] fullDirList;
@@ -256,14 +250,13 @@ namespace Far.Net
 
                     foreach (FileInfo FI in pluginPath.GetFiles(Ext.Trim()))
                     {
-                        string fiFullName = FI.FullName;
                         // BaseModules serve as the compiler's referenced assemblies.
-                        PluginList temppl = CompileAndLoadAssembly(fiFullName, BaseModules);
+                        PluginList sourcePlugins = CompileAndLoadAssembly(FI.FullName, BaseModules);
 
-                        foreach (Plugin I in temppl)
+                        foreach (Plugin I in sourcePlugins)
                             ((Far.Net.FarNetPlugin)I.Instance).LoadedFromDirectory = dir;
 
-                        pluginList.Merge(temppl);
+                        pluginList.Merge(sourcePlugins);
                     }
                 }
 
