@@ -96,7 +96,7 @@ public	class		SplitAndMail: FarNetPlugin
 	    splitted=false;
 	    flist=null;
 	    splitError=null;
-	    ThreadPool.QueueUserWorkItem(new WaitCallback(this.DoIt),null);
+	    ThreadPool.QueueUserWorkItem(new WaitCallback(this.SplitFile),null);
 	    while(! splitted )  Thread.Sleep(100);
 	    if (splitError!=null) oFar.Msg(splitError.Message, "Splitter.Net");
 	    if ((flist!=null))
@@ -111,12 +111,12 @@ public	class		SplitAndMail: FarNetPlugin
 		}
     }
     
-    private void DoIt(object param)
+    private void SplitFile(object param)
     {
       try
       {
 	    long fSize = new FileInfo(filename).Length;
-            // This repeats SandM's piece count, since DoIt gets no arguments and works from the
+            // This repeats SandM's piece count, since SplitFile gets no arguments and works from the
             // filename and sizeOfPiece fields set before it was queued.
             long piecesCount = sizeOfPiece>0 ? fSize/sizeOfPiece : -1;
             if (piecesCount*sizeOfPiece < fSize) piecesCount++;
@@ -301,16 +301,16 @@ public class FSplitter
 
   protected string NameOfPiece(long  IdNum)
    {
-    string zeroN="_part_";
-    string zeroExt="."+String.Format("{0:000}",IdNum);
-    string NameOfPart = Path.ChangeExtension(zeroN, zeroExt);
+    string baseName="_part_";
+    string numberExt="."+String.Format("{0:000}",IdNum);
+    string NameOfPart = Path.ChangeExtension(baseName, numberExt);
     // If _part_.NNN already exists, this tries _part_01 to _part_99. If all of those are taken,
     // the last name is returned anyway.
     if (!File.Exists(NameOfPart)) return NameOfPart;
 
     for (int i=1; i<100; i++)
      {
-      NameOfPart = Path.ChangeExtension(zeroN+String.Format("{0:00}",i), zeroExt);
+      NameOfPart = Path.ChangeExtension(baseName+String.Format("{0:00}",i), numberExt);
       if (!File.Exists(NameOfPart)) break;
      }
     return NameOfPart;
