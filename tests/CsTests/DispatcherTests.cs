@@ -8,7 +8,7 @@ using Xunit;
 namespace CsTests
 {
 	/// <summary>
-	/// Jobs 1 and 3 to 7: the Dispatcher as the host creates and drives it.
+	/// The Dispatcher as the host creates and drives it.
 	/// </summary>
 	public class DispatcherTests
 	{

@@ -7,7 +7,7 @@ using Xunit;
 namespace CsTests
 {
 	/// <summary>
-	/// Jobs 8, 9 and 2: plugin sources, and the separate plugin domain.
+	/// Plugin sources, and the separate plugin domain.
 	/// </summary>
 	public class LoaderTests
 	{

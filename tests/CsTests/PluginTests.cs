@@ -7,7 +7,7 @@ using Xunit;
 namespace CsTests
 {
 	/// <summary>
-	/// Jobs 12, 14 and 15: the C# plugins HelloFromCs and SplitAndMail, and js4far's ScriptRunner.
+	/// The C# plugins HelloFromCs and SplitAndMail, and js4far's ScriptRunner.
 	/// </summary>
 	public class PluginTests
 	{

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 10 and 11: HelloFromNet in the plugins menu, Hello2FromNet in the .NET Plugins menu.
+''' HelloFromNet in the plugins menu, Hello2FromNet in the .NET Plugins menu.
 ''' </summary>
 Public Class HelloTests
     Private ReadOnly User As String = Environment.UserName

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 15: js7 runs JScript code or a script file with the host in scope as Far.
+''' js7 runs JScript code or a script file with the host in scope as Far.
 ''' </summary>
 Public Class Js7RunnerTests
     Public Sub New()

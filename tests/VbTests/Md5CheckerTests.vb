@@ -1,5 +1,5 @@
 ''' <summary>
-''' Job 13: Md5Checker through its prefix md5n and its plugins-menu entry.
+''' Md5Checker through its prefix md5n and its plugins-menu entry.
 ''' </summary>
 Public Class Md5CheckerTests
     ' MD5 of "abc".
